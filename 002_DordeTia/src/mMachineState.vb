@@ -198,9 +198,9 @@ Err_Handler:
                                 bConnectedDevHART = True 'CONNECTED TO Device HART
                             End If
 
-                            o_Interface.EventConnect()
                             sCOMMState = "TRANSACTION"
                             sCONECTState = "INITIATE_REQUEST"
+                            o_Interface.EventConnect()
                         Else
                             ' Disconnect Communication
                             bConnectedDevHART = False
