@@ -78,9 +78,6 @@ Public Module Gateway
                         sLine &= "keep-alive"
                     Case 3
                         Reply = PassThrough(Body, sLine)
-                    Case Else
-                        sLine &= "message ID " & Header(2) & " not handled"
-                        Reply = Nothing
                 End Select
                 Console.WriteLine(sLine)
 
@@ -132,8 +129,6 @@ Public Module Gateway
             If Not IsAddressOf(Devices(0), Addr) Then Return Nothing
 
             Select Case Cmd
-                Case 0
-                    Reply = Response(DelimiterLongAck, Addr, Cmd, 0, Identity(Devices(0)))
                 Case 74
                     ' I/O system: 1 card, 1 channel, all sub-devices on it; the gateway is counted.
                     Reply = Response(DelimiterLongAck, Addr, Cmd, 0, {1, 1, CByte(Devices.Count - 1), CByte(Devices.Count >> 8), CByte(Devices.Count And 255), 1, 1, 3})

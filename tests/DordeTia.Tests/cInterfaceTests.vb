@@ -8,6 +8,8 @@ Imports Xunit
 ''' state is module-wide, so these tests stay in one class, whose tests xunit runs one at a time.
 ''' </summary>
 Public Class cInterfaceTests
+    Implements IDisposable
+
     Private Const IP As String = "127.0.0.1"
     ' What the stand-in prints, one line for each message that it handles.
     Private Shared ReadOnly StandIn As New StringWriter
@@ -17,6 +19,15 @@ Public Class cInterfaceTests
     Shared Sub New()
         Console.SetOut(StandIn)
         DF100.Gateway.Start(IP, 5094)
+    End Sub
+
+    ''' <summary>
+    ''' Each Disconnect leaves its aborted thread showing a message box. Two threads that draw
+    ''' message boxes at once can crash Mono's Windows Forms, so the next test waits until this
+    ''' one is drawn.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Thread.Sleep(1000)
     End Sub
 
     Private Shared Function StandInLines() As String
