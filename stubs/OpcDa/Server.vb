@@ -1,5 +1,5 @@
 ' Stand-in for an OPC DA 2.0 server and the HART device behind each of its blocks. There is no COM
-' here: the servers "installed" and their blocks come from OpcServers.txt beside this DLL, and the
+' here: the servers "installed" and their blocks come from OpcServers.txt beside the program, and the
 ' server runs in the caller's process.
 Imports System.IO
 Imports System.Threading
