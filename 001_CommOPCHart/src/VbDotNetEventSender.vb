@@ -42,12 +42,12 @@ Public Class VbDotNetEventSender
     Private sHartResp As String
     Private sLastHartResp As String
     ''' <summary>
-    ''' Shared by every instance, and each Connect replaces them. Each starts at count 0 and allows
-    ''' at most 3, so a fourth pending Release throws SemaphoreFullException.
+    ''' Each Connect replaces them. Each starts at count 0 and allows at most 3, so a fourth
+    ''' pending Release throws SemaphoreFullException.
     ''' </summary>
-    Private Shared SmpTransaction As Semaphore
-    Private Shared SmpWaitData As Semaphore
-    Private Shared SmpConnect As Semaphore
+    Private SmpTransaction As Semaphore
+    Private SmpWaitData As Semaphore
+    Private SmpConnect As Semaphore
 
     Private iManufacturer As Integer
     Private iDevType As Integer
@@ -130,6 +130,7 @@ Public Class VbDotNetEventSender
         Dim Items As New System.Collections.ArrayList
         For Each strTag As String In Me.arrTags
             Dim item As New Da.Item()
+            item.ItemName = strTag
             Items.Add(item)
         Next
 
@@ -180,6 +181,7 @@ Public Class VbDotNetEventSender
                     End If
                 Next
             End If
+            If Not bAddPar Then MsgBox(strAddError, MsgBoxStyle.OkOnly, System.Reflection.MethodInfo.GetCurrentMethod.Name)
 
             Me.objState.Active = True
             objSubscription.ModifyState(Opc.Da.SubscriptionStateMask.Active, objState)
@@ -223,9 +225,12 @@ Public Class VbDotNetEventSender
                 Me.sLastHartResp = Me.sHartResp
 
                 ' False while a transaction waits on HART_COM_STAT, so response updates then do
-                ' not count toward SmpWaitData.
+                ' not count toward SmpWaitData. A full SmpWaitData already tells of a response.
                 If Me.bFlagWaitData Then
-                    SmpWaitData.Release()
+                    Try
+                        SmpWaitData.Release()
+                    Catch ex As SemaphoreFullException
+                    End Try
                 End If
 
             ElseIf itemValue.ItemName = Me.sHARTTag & ".HART_COM_STAT" Then
@@ -249,8 +254,8 @@ Public Class VbDotNetEventSender
     End Sub
 
     ''' <summary>
-    ''' sValue is hex text, two digits per byte. Returns 0 on a reply and -1 on "Timeout". Any
-    ''' exception shows a message box and returns 0 with sOutValue unchanged.
+    ''' sValue is hex text, two digits per byte. Returns 0 on a reply, and -1 on "Timeout" or a
+    ''' rejected write. Any exception shows a message box and returns -1 with sOutValue unchanged.
     ''' </summary>
     Public Function Transaction(ByVal sValue As String, ByRef sOutValue As String) As Integer
 
@@ -295,6 +300,7 @@ Public Class VbDotNetEventSender
              mTransactionID, New Da.WriteCompleteEventHandler(AddressOf OnWriteComplete), mIRequest)
 
             Dim bFlag As Boolean = SmpTransaction.WaitOne(20000)
+            Me.bFlagEvent = False
 
             ' Se chequean respuestas
             If (Mid(sValue, 3, 2) <> Mid(sHartResp, 3, 2)) Then
@@ -302,8 +308,8 @@ Public Class VbDotNetEventSender
 
                 ' On a mismatch, waits up to 5 seconds for a new HART_RESP. If none arrives,
                 ' sHartResp stays "Timeout" and the call returns -1.
-                Me.bFlagWaitData = True
                 Me.sHartResp = "Timeout"
+                Me.bFlagWaitData = True
                 SmpWaitData.WaitOne(5000)
                 If (Mid(sValue, 3, 2) <> Mid(sHartResp, 3, 2)) Then
                 End If
@@ -324,11 +330,12 @@ Public Class VbDotNetEventSender
                     Console.WriteLine("Success!")
                 End If
             Next
+            If Not result Then MsgBox(message)
 
             sOutValue = Me.sHartResp
 
             iRc = 0
-            If (sHartResp = "Timeout") Then
+            If (sHartResp = "Timeout" Or Not result) Then
                 iRc = -1
 
             End If
@@ -338,6 +345,7 @@ Public Class VbDotNetEventSender
             Exit Function
         Catch ex As Exception
             MsgBox(ex.Message)
+            Transaction = -1
         End Try
 
     End Function

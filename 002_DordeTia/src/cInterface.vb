@@ -89,12 +89,12 @@ Public Class cInterface
     End Function
 
     ''' <summary>
-    ''' Closes the session, and waits until the communication thread has closed the socket, so
-    ''' that the next Connect or LiveList starts clean.
+    ''' Closes the session, and waits until the communication thread has ended, so that the next
+    ''' Connect or LiveList starts clean and is not the thread that ThreadTask ends.
     ''' </summary>
     Public Sub Disconnect()
         sDISCONECTState = "REQ_DISCONECT"
         sCOMMState = "DISCONECT"
-        SpinWait.SpinUntil(Function() Not bTCPIPConnected, ConnectTimeMs)
+        ThreadComm?.Join(ConnectTimeMs)
     End Sub
 End Class

@@ -60,14 +60,10 @@ Friend Class cTcpIP
     End Sub
 
     ''' <summary>
-    ''' Closes the socket and ends the communication thread, which loops in ThreadTask and never
-    ''' returns by itself. Once bTCPIPConnected is False, a host may start the next thread in
-    ''' ThreadComm, so the thread to end is taken first.
+    ''' Closes the socket; ThreadTask then leaves its loop and ends the communication thread.
     ''' </summary>
     Public Sub DisconnectTcpIP()
-        Dim oThread As System.Threading.Thread = ThreadComm
         oClient.Close()
         bTCPIPConnected = False
-        oThread.Abort()
     End Sub
 End Class

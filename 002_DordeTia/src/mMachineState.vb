@@ -4,7 +4,7 @@ Module mMachineState
     Public o_TcpIP As New cTcpIP
     Public PathFile = (My.Application.Info.DirectoryPath & "\DF100Comm.log")
     Public fs As System.IO.FileStream = System.IO.File.Open(PathFile,
-    System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+    System.IO.FileMode.Create, System.IO.FileAccess.Write)
     Public sr As New System.IO.StreamWriter(fs)
     Dim o_frmTime As New cTime
 
@@ -13,9 +13,8 @@ Module mMachineState
         InitVariables()
 
         ' Enquanto estiver conetado ao DF100
-        If (bTCPIPConnected = True) Then
-
 StartThread:
+        If (bTCPIPConnected = True) Then
 
             ' Comunicação com o DF100
             Select Case sCOMMState
@@ -59,6 +58,7 @@ StartThread:
         End If
 
         ' Thread Closing
+        On Error GoTo 0
         ThreadComm.Abort()
 
         Exit Sub
@@ -154,6 +154,11 @@ Err_Handler:
                             o_TcpIP.SendData(sHdrPassTrough & GetSequenceNumber() & "0013" & thphdelimiter & sLongaddrDF100(1) & sLongaddrDF100(2) & sLongaddrDF100(3) & sLongaddrDF100(4) & sLongaddrDF100(5) & "5402" & GetTwoBytes(Hex(lCntDevScan)) & sCheckByte)
                             sLIVELISTState = "RESP_IDENTIFY_SUBDEVICES"
                             lCntDevScan = lCntDevScan + 1
+                        Else
+                            bLiveList = True
+                            sCOMMState = "DISCONECT"
+                            sDISCONECTState = "RESP_DISCONECT"
+                            o_Interface.EventLiveList()
                         End If
                 End Select
         End Select

@@ -22,9 +22,8 @@ Module Program
             DF100.Disconnect()
         Next
 
-        ' Under Mono a communication thread that is aborted (by Disconnect, or at exit while the live
-        ' list's thread still waits for the DF100) stops in its error handler's message box, which
-        ' would hold the program open.
+        ' Under Mono the live list's thread, which still waits for the DF100, is aborted at exit and
+        ' stops in its error handler's message box, which would hold the program open.
         End
     End Sub
 End Module

@@ -21,19 +21,19 @@ Public Module Gateway
         Public Pending As Boolean
     End Class
 
-    ' The gateway first, then its sub-devices, from DF100Devices.txt beside this program.
-    Private ReadOnly Devices As New List(Of Device)
-
     ''' <summary>
     ''' Arguments: the address and the port to listen on (127.0.0.1 and 5094 when left out).
+    ''' The gateway and its devices come from DevicesFile (beside this program unless a full path):
+    ''' the gateway first, then its sub-devices.
     ''' </summary>
     Sub Main(ByVal Args() As String)
         Start(If(Args.Length > 0, Args(0), "127.0.0.1"), If(Args.Length > 1, CInt(Args(1)), 5094))
         Thread.Sleep(Timeout.Infinite)
     End Sub
 
-    Public Sub Start(ByVal Address As String, ByVal Port As Integer)
-        For Each sLine As String In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DF100Devices.txt"))
+    Public Sub Start(ByVal Address As String, ByVal Port As Integer, Optional ByVal DevicesFile As String = "DF100Devices.txt")
+        Dim Devices As New List(Of Device)
+        For Each sLine As String In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, DevicesFile))
             Dim f() As String = sLine.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             If f.Length < 6 OrElse f(0).StartsWith("#") Then Continue For
             Devices.Add(New Device With {.LongTag = f(0), .Manufacturer = CInt("&H" & f(1)), .DevType = CInt("&H" & f(2)),
@@ -46,7 +46,7 @@ Public Module Gateway
         StartThread(Sub()
                         Do
                             Dim Client As TcpClient = Listener.AcceptTcpClient()
-                            StartThread(Sub() Session(Client))
+                            StartThread(Sub() Session(Client, Devices))
                         Loop
                     End Sub)
     End Sub
@@ -57,7 +57,7 @@ Public Module Gateway
         t.Start()
     End Sub
 
-    Private Sub Session(ByVal Client As TcpClient)
+    Private Sub Session(ByVal Client As TcpClient, ByVal Devices As List(Of Device))
         Dim Stream As NetworkStream = Client.GetStream()
         Dim sName As String = Client.Client.RemoteEndPoint.ToString()
         Try
@@ -77,7 +77,7 @@ Public Module Gateway
                     Case 2
                         sLine &= "keep-alive"
                     Case 3
-                        Reply = PassThrough(Body, sLine)
+                        Reply = PassThrough(Body, sLine, Devices)
                 End Select
                 Console.WriteLine(sLine)
 
@@ -109,7 +109,7 @@ Public Module Gateway
     ''' Answers a HART frame, and returns the reply frame with its check byte, or Nothing where no
     ''' device would answer.
     ''' </summary>
-    Private Function PassThrough(ByVal Frame() As Byte, ByRef sLine As String) As Byte()
+    Private Function PassThrough(ByVal Frame() As Byte, ByRef sLine As String, ByVal Devices As List(Of Device)) As Byte()
         If Frame.Aggregate(0, Function(a, b) a Xor b) <> 0 Then
             sLine &= "pass-through with a wrong check byte, not answered"
             Return Nothing
@@ -142,7 +142,7 @@ Public Module Gateway
                                          CByte(d.DevType >> 8), CByte(d.DevType And 255)}.Concat(LongAddress(d).Skip(2)).Concat({CByte(d.Revision)}).Concat(TagBytes(d.LongTag)).ToArray())
                     End If
                 Case 77
-                    Reply = Wrapped(Addr, Data, sLine)
+                    Reply = Wrapped(Addr, Data, sLine, Devices)
                 Case Else
                     Reply = Response(DelimiterLongAck, Addr, Cmd, NotImplemented, {})
             End Select
@@ -155,7 +155,7 @@ Public Module Gateway
     ''' Command 77: card, channel, preamble count, then the embedded frame (no check byte), sent on
     ''' to the device that it names. The reply wraps the device's answer after card and channel.
     ''' </summary>
-    Private Function Wrapped(ByVal Addr() As Byte, ByVal Data() As Byte, ByRef sLine As String) As Byte()
+    Private Function Wrapped(ByVal Addr() As Byte, ByVal Data() As Byte, ByRef sLine As String, ByVal Devices As List(Of Device)) As Byte()
         Dim EmbAddr() As Byte = Data.Skip(4).Take(5).ToArray()
         Dim Cmd As Byte = Data(9)
         Dim EmbData() As Byte = Data.Skip(11).Take(Data(10)).ToArray()

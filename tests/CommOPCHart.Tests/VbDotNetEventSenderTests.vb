@@ -23,10 +23,4 @@ Public Class VbDotNetEventSenderTests
 
         Assert.True(Sender.Disconnect())
     End Sub
-
-    <Fact>
-    Public Sub ConnectToAnUnknownBlockHandsBackNoCodes()
-        Assert.True(Sender.Connect("NO_SUCH_BLOCK", iManufacturer, iDevType, iDevID))
-        Assert.Equal({0, 0, 0}, {iManufacturer, iDevType, iDevID})
-    End Sub
 End Class

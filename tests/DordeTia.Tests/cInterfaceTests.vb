@@ -22,9 +22,9 @@ Public Class cInterfaceTests
     End Sub
 
     ''' <summary>
-    ''' Each Disconnect leaves its aborted thread showing a message box. Two threads that draw
-    ''' message boxes at once can crash Mono's Windows Forms, so the next test waits until this
-    ''' one is drawn.
+    ''' A failed Connect leaves its thread showing a message box. Two threads that draw message
+    ''' boxes at once can crash Mono's Windows Forms, so the next test waits until this one is
+    ''' drawn.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Thread.Sleep(1000)
@@ -61,6 +61,12 @@ Public Class cInterfaceTests
         Assert.Equal({&H1B2L, &H2C3L}, DevID)
         Assert.Equal({7L, 7L}, UnvCmdRev)
         Assert.Equal({"TT_101", "PT_102"}, LongTag.Select(Function(s) s.TrimEnd()))
+
+        Dim sAlone As String = Path.GetTempFileName()
+        File.WriteAllText(sAlone, "DF100_ALONE 60 1F01 0000A4 07 0")
+        DF100.Gateway.Start("127.0.0.3", 5094, sAlone)
+        Assert.True(oInterface.LiveList("127.0.0.3", iNum, Manufacturer, DevType, DevID, UnvCmdRev, LongTag))
+        Assert.Equal(0, iNum)
     End Sub
 
     <Fact>
