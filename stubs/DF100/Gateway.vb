@@ -23,14 +23,16 @@ Public Module Gateway
 
     ''' <summary>
     ''' Arguments: the address and the port to listen on (127.0.0.1 and 5094 when left out).
-    ''' The gateway and its devices come from DevicesFile (beside this program unless a full path):
-    ''' the gateway first, then its sub-devices.
     ''' </summary>
     Sub Main(ByVal Args() As String)
         Start(If(Args.Length > 0, Args(0), "127.0.0.1"), If(Args.Length > 1, CInt(Args(1)), 5094))
         Thread.Sleep(Timeout.Infinite)
     End Sub
 
+    ''' <summary>
+    ''' The gateway and its devices come from DevicesFile (beside this program unless a full path):
+    ''' the gateway first, then its sub-devices.
+    ''' </summary>
     Public Sub Start(ByVal Address As String, ByVal Port As Integer, Optional ByVal DevicesFile As String = "DF100Devices.txt")
         Dim Devices As New List(Of Device)
         For Each sLine As String In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, DevicesFile))
