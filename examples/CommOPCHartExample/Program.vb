@@ -1,4 +1,4 @@
-' Tries 001_CommOPCHart against the OPC DA server stand-in (stubs/OpcDa): connects to a HART
+' Tries CommOPCHart against the OPC DA server stand-in (stubs/OpcDa): connects to a HART
 ' block, runs two transactions with different commands, and disconnects.
 ' Argument: the block's tag (HART_TT_1 when left out).
 Module Program

@@ -1,4 +1,4 @@
-' Tries 002_DordeTia against a DF100 (or the stand-in in stubs/DF100): the live list, then a
+' Tries DordeTia against a DF100 (or the stand-in in stubs/DF100): the live list, then a
 ' connection and a transaction to each of two devices by long tag.
 ' Arguments: the DF100's address, then the two long tags.
 Module Program

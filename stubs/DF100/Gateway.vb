@@ -1,5 +1,5 @@
-' Stand-in for the DF100 HART-IP gateway and the HART devices behind it, so that 002_DordeTia
-' can run without the device. It answers what 002_DordeTia's state machine sends, and prints one
+' Stand-in for the DF100 HART-IP gateway and the HART devices behind it, so that DordeTia
+' can run without the device. It answers what DordeTia's state machine sends, and prints one
 ' line for each message that it handles.
 Imports System.IO
 Imports System.Net

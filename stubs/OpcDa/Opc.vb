@@ -1,4 +1,4 @@
-' Stand-in for the OPC DA .NET API: the members of Opc and Opc.Da that 001_CommOPCHart calls.
+' Stand-in for the OPC DA .NET API: the members of Opc and Opc.Da that CommOPCHart calls.
 Imports System.Xml
 
 Namespace Global.Opc
