@@ -113,7 +113,7 @@ Public Class VbDotNetEventSender
 
             ' Blocks for up to 15 seconds, during which DataChanged can fill iManufacturer and
             ' iDevType before they are copied out.
-            Dim bFlag As Boolean = SmpConnect.WaitOne(15000)
+            SmpConnect.WaitOne(15000)
         Else
 
             MsgBox("The given OPC server progId isn't installed.", MsgBoxStyle.OkOnly, System.Reflection.MethodInfo.GetCurrentMethod.Name)
@@ -135,9 +135,8 @@ Public Class VbDotNetEventSender
         Next
 
         'Remov saved subscription items.
-        Dim results As Opc.IdentifiedResult()
         If Items.Count > 0 Then
-            results = objSubscription.RemoveItems((CType(Items.ToArray(GetType(Da.Item)), Da.Item())))
+            objSubscription.RemoveItems(CType(Items.ToArray(GetType(Da.Item)), Da.Item()))
 
         End If
 
@@ -168,7 +167,7 @@ Public Class VbDotNetEventSender
 
         ' add the item to the subscription.
         If Items.Count > 0 Then
-            Dim results As Da.ItemResult() = Me.objSubscription.AddItems((CType(Items.ToArray(GetType(Da.Item)), Da.Item())))
+            Dim results As Da.ItemResult() = Me.objSubscription.AddItems(CType(Items.ToArray(GetType(Da.Item)), Da.Item()))
 
             ' check for errors.
             Dim bAddPar As Boolean = True
@@ -262,7 +261,6 @@ Public Class VbDotNetEventSender
         Try
             Dim itemHart As String
             Dim ItemValue As Da.Item = Me.findCurrentItem(itemHart)
-            Dim item As Opc.ItemIdentifier = ItemValue
             ' Built from the last HART_CMD update, so a command value must have arrived before the
             ' first call.
             Dim value As New Da.ItemValue(OPC_HART_CMD_Value)
@@ -299,7 +297,7 @@ Public Class VbDotNetEventSender
             errors = Me.objSubscription.Write(New Da.ItemValue() {value},
              mTransactionID, New Da.WriteCompleteEventHandler(AddressOf OnWriteComplete), mIRequest)
 
-            Dim bFlag As Boolean = SmpTransaction.WaitOne(20000)
+            SmpTransaction.WaitOne(20000)
             Me.bFlagEvent = False
 
             ' Se chequean respuestas
@@ -311,8 +309,6 @@ Public Class VbDotNetEventSender
                 Me.sHartResp = "Timeout"
                 Me.bFlagWaitData = True
                 SmpWaitData.WaitOne(5000)
-                If (Mid(sValue, 3, 2) <> Mid(sHartResp, 3, 2)) Then
-                End If
 
 
             End If
