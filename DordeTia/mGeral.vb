@@ -97,26 +97,26 @@ Module mGeral
     End Function
     Public Function GetLongTag() As String
         Dim i As Integer, j As Integer
-        Dim sLongTagV2 As String
+        Dim sLongTagHex As String
 
-        sLongTagV2 = ""
+        sLongTagHex = ""
 
         For i = 1 To Len(sLongTagDevHART)
             ' Asc reads only the first of the two characters taken by Mid, so each tag character
             ' becomes its own ASCII code in hex, e.g. "AB" gives "4142".
-            sLongTagV2 = sLongTagV2 & Hex(Asc(Mid(sLongTagDevHART, i, 2)))
+            sLongTagHex = sLongTagHex & Hex(Asc(Mid(sLongTagDevHART, i, 2)))
         Next i
 
         ' Pads to 32 characters with "20", the hex of an ASCII space, so a tag "AB" ends with 30
         ' pairs of "20".
         For j = Len(sLongTagDevHART) + 1 To 32
-            sLongTagV2 = sLongTagV2 & "20"
+            sLongTagHex = sLongTagHex & "20"
         Next j
 
-        Return sLongTagV2
+        Return sLongTagHex
 
     End Function
-    Public Function GetLongTagString(ByVal bResponse() As [Byte])
+    Public Function GetLongTagString(ByVal bResponse() As Byte)
         Dim i As Integer
 
         ' A response shorter than 62 bytes makes the out-of-range reads fail silently, so the tag
@@ -134,26 +134,26 @@ Module mGeral
 
     End Function
     Public Function CalcCheckByte(ByVal sData As String) As String
-        Dim i As Integer, A As Integer
+        Dim i As Integer, iCheckByte As Integer
 
-        A = 0
+        iCheckByte = 0
 
         ' XORs each two-digit hex byte, so "0102" gives 03 and an empty string gives "00". The
         ' result never exceeds FF, so two digits always hold it.
         For i = 1 To Len(sData) Step 2
-            A = A Xor CLng("&H" & Mid(sData, i, 2))
+            iCheckByte = iCheckByte Xor CLng("&H" & Mid(sData, i, 2))
         Next
 
-        If Len(Hex(A)) = 1 Then
-            CalcCheckByte = "0" & Hex(A)
+        If Len(Hex(iCheckByte)) = 1 Then
+            CalcCheckByte = "0" & Hex(iCheckByte)
         Else
-            CalcCheckByte = Hex(A)
+            CalcCheckByte = Hex(iCheckByte)
         End If
 
     End Function
     Public Function GetByteCount(ByVal sType As String) As String
         Dim sHexa As String
-        Dim [cbyte] As String
+        Dim sByteCount As String
 
         ' Any type other than "MESSAGE" or "CMDHART" returns an empty string.
         GetByteCount = ""
@@ -164,64 +164,64 @@ Module mGeral
             ' is at least 1C, so a one-digit result never occurs.
             sHexa = Hex(Len(sDataDevHART) / 2 + 28)
             If Len(sHexa) = 2 Then
-                [cbyte] = "00" & sHexa
+                sByteCount = "00" & sHexa
             ElseIf Len(sHexa) = 3 Then
-                [cbyte] = "0" & sHexa
+                sByteCount = "0" & sHexa
             Else
-                [cbyte] = sHexa
+                sByteCount = sHexa
             End If
-            GetByteCount = [cbyte]
+            GetByteCount = sByteCount
         ElseIf sType = "CMDHART" Then
             ' The sum is at least 0B, so it always has two digits; past FF it returns three.
             sHexa = Hex(Len(sDataDevHART) / 2 + 11)
             If Len(sHexa) = 1 Then
-                [cbyte] = "0" & sHexa
+                sByteCount = "0" & sHexa
             Else
-                [cbyte] = sHexa
+                sByteCount = sHexa
             End If
-            GetByteCount = [cbyte]
+            GetByteCount = sByteCount
         End If
 
     End Function
     Public Function GetByteCountAndData() As String
         Dim sHexa As String
-        Dim [cbyte] As String
+        Dim sCountAndData As String
 
         ' Data "ABCD" gives "02ABCD"; empty data gives "00" alone.
         sHexa = Hex(Len(sDataDevHART) / 2)
 
         If Len(sHexa) = 1 Then
-            [cbyte] = "0" & sHexa
+            sCountAndData = "0" & sHexa
         Else
-            [cbyte] = sHexa
+            sCountAndData = sHexa
         End If
 
         If sDataDevHART <> "" Then
-            [cbyte] = [cbyte] & sDataDevHART
+            sCountAndData = sCountAndData & sDataDevHART
         End If
 
-        Return [cbyte]
+        Return sCountAndData
 
     End Function
-    Public Sub BuildLogDataResponse(ByVal bResponse() As [Byte])
+    Public Sub BuildLogDataResponse(ByVal bResponse() As Byte)
 
-        Dim sstring As String
+        Dim sLogLine As String
         Dim i As Integer
 
-        sstring = " Response : "
+        sLogLine = " Response : "
 
         ' rhbytecount must be set from the current response, and be no larger than its length,
         ' before this is called.
         For i = 0 To rhbytecount - 1
             If Len(Hex(bResponse(i))) = 1 Then
-                sstring = sstring + " 0" + Hex(bResponse(i))
+                sLogLine = sLogLine + " 0" + Hex(bResponse(i))
             Else
-                sstring = sstring + " " + Hex(bResponse(i))
+                sLogLine = sLogLine + " " + Hex(bResponse(i))
             End If
         Next i
 
         ' Now.ToString has no milliseconds, so they are appended after a colon.
-        sr.WriteLine(Now.ToString & ":" & Now.Millisecond.ToString & sstring)
+        sr.WriteLine(Now.ToString & ":" & Now.Millisecond.ToString & sLogLine)
         sr.WriteLine("------------------------------------------------------------------------------------------------------------------------------------------------------------------------------")
         sr.WriteLine("------------------------------------------------------------------------------------------------------------------------------------------------------------------------------")
         sr.Flush()
