@@ -6,7 +6,7 @@ Module mMachineState
     Public fs As System.IO.FileStream = System.IO.File.Open(PathFile,
     System.IO.FileMode.Create, System.IO.FileAccess.Write)
     Public sr As New System.IO.StreamWriter(fs)
-    Dim o_frmTime As New cTime
+    Dim o_Time As New cTime
 
     Public Sub ThreadTask()
         On Error GoTo Err_Handler
@@ -127,7 +127,7 @@ Err_Handler:
                     Case "REQ_IDLE_COMM" ' SEND KEEP ALIVE TO DF100
 
                         If (bFlagTransaction = False And bIdleTime = True) Then
-                            o_frmTime.ChangeIdleTime()
+                            o_Time.ChangeIdleTime()
                             o_TcpIP.SendData(sHdrKeepAlive & GetSequenceNumber() & "0008")
                             sTRANSACTIONState = "RESP_IDLE_COMM"
                         Else
@@ -437,6 +437,6 @@ Err_Handler:
         bIdleTime = False
 
         o_Interface = New cInterface()
-        o_frmTime.StartIdleTime()
+        o_Time.StartIdleTime()
     End Sub
 End Module
